@@ -5,6 +5,7 @@
  * current mode held in memory for the life of the process. Each applied change is printed on
  * standard error. Built as libuser32.so, with libUser32.so and libkernel32.so linked to it.
  */
+#include <errno.h>
 #include <stdio.h>
 #include <string.h>
 #include <time.h>
@@ -107,5 +108,7 @@ int ChangeDisplaySettingsExA(const char *lpszDeviceName, DEVMODE *lpDevMode, sho
 void Sleep(int dwMilliseconds)
 {
     struct timespec uTime = { dwMilliseconds / 1000, (dwMilliseconds % 1000) * 1000000L };
-    nanosleep(&uTime, NULL);
+    /* Mono's signals cut a sleep short: sleep on for what is left */
+    while (nanosleep(&uTime, &uTime) != 0 && errno == EINTR)
+        ;
 }
