@@ -81,9 +81,9 @@ Module Common
                     rFile.Close()
                     Return -1
                 End Try
-            Loop While (strRead <> ("[" & System.IO.Path.GetFileName(strPathName).ToUpper & "]") And strRead <> Nothing)
+            Loop While (strRead <> ("[" & System.IO.Path.GetFileName(strPathName).ToUpper & "]") And strRead IsNot Nothing)
             ' End of file before the matching header means there is no config section.
-            If strRead = Nothing Then
+            If strRead Is Nothing Then
                 rFile.Close()
                 Return -1
             End If
@@ -101,8 +101,12 @@ Module Common
                 ' In VB, comparing a string with Nothing also matches "", so a blank line ends the
                 ' section just like end of file or the next [header].
                 If (strRead Like "[[]*[]]" Or strRead = Nothing) Then Exit Do
-                ' Spaces around "=" are dropped, e.g. "DEVICE = X" gives "DEVICE" and "X".
-                strData = System.Text.RegularExpressions.Regex.Split(strRead, " *= *")
+                ' Spaces around the first "=" are dropped, e.g. "DEVICE = X" gives "DEVICE" and "X".
+                strData = New System.Text.RegularExpressions.Regex(" *= *").Split(strRead, 2)
+                If strData.Length < 2 Then
+                    rFile.Close()
+                    Return -1
+                End If
                 Select Case UCase(Trim(strData(0)))
                     Case "EXEFILE"
                         uTemp.strExeFilePath = strData(1)

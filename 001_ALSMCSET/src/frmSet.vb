@@ -68,6 +68,7 @@ Public Class frmSet
                     ' ALSMC.exe is expected in the same folder as this tool.
                     System.IO.File.Copy(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ALSMC.exe", strExeFilePath, True)
                 Catch ex As Exception
+                    System.IO.File.Move(strRenamedPath, strExeFilePath)
                     MsgBox("ディスプレイ設定実行ファイルのコピーができません.", _
                            MsgBoxStyle.Exclamation + MsgBoxStyle.OKOnly, "エラー")
                     Exit Sub
@@ -157,6 +158,7 @@ Public Class frmSet
                    "手動でリネームして下さい.", _
                    MsgBoxStyle.Exclamation + MsgBoxStyle.OKOnly, "エラー")
             Me.Close()
+            Exit Sub
         End Try
 
         Try
@@ -169,6 +171,7 @@ Public Class frmSet
                    "手動で削除して下さい.", _
                    MsgBoxStyle.Exclamation + MsgBoxStyle.OKOnly, "エラー")
             Me.Close()
+            Exit Sub
         End Try
 
         MsgBox("アプリケーションの設定を元に戻しました", _
@@ -214,7 +217,7 @@ Public Class frmSet
                                                         ".ini")
                     If intResult <> 0 Then
                         MsgBox("ALSMCの設定ファイルが見つかりません.新規に設定を行います.", _
-                               MsgBoxStyle.Information + MsgBoxStyle.Exclamation, "エラー")
+                               MsgBoxStyle.Exclamation + MsgBoxStyle.OKOnly, "エラー")
                     Else
 
                         Dim uDeviceMode As ScreenResoulutionAPI.DEVMODE     '指定されたデバイスモード
@@ -226,7 +229,7 @@ Public Class frmSet
                         ' so both are checked together.
                         If uIndex.intDeviceListIndex = -1 And uIndex.intDispModeIndex = -1 Then
                             MsgBox("ALSMCの設定は現在のハードウエア環境では許可されていません.新規に設定を行います.", _
-                                   MsgBoxStyle.Information + MsgBoxStyle.Exclamation, "エラー")
+                                   MsgBoxStyle.Exclamation + MsgBoxStyle.OKOnly, "エラー")
                         Else
                             ' Setting SelectedIndex to the value it already holds raises no
                             ' SelectedIndexChanged, so the list is rebuilt explicitly below rather

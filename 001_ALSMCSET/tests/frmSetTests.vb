@@ -82,15 +82,16 @@ Public Class frmSetTests
     <Theory>
     <InlineData("missing")>
     <InlineData("unknown mode")>
+    <InlineData("no mode")>
     Public Sub ChooseLauncherWithUnusableIniLeavesLists(ByVal strCase As String)
         Dim strDir As String = Dialogs.strNewFolder()
         Dim strTarget As String = strSetUpLauncher(strDir)
         Dim strIni As String = IO.Path.Combine(strDir, "ALSMC_game.ini")
-        If strCase = "missing" Then
-            IO.File.Delete(strIni)
-        Else
-            IO.File.WriteAllText(strIni, IO.File.ReadAllText(strIni).Replace(";1280;720;", ";1281;720;"))
-        End If
+        Select Case strCase
+            Case "missing" : IO.File.Delete(strIni)
+            Case "unknown mode" : IO.File.WriteAllText(strIni, IO.File.ReadAllText(strIni).Replace(";1280;720;", ";1281;720;"))
+            Case "no mode" : IO.File.WriteAllLines(strIni, IO.File.ReadAllLines(strIni).Where(Function(s) Not s.StartsWith("SCREEN_MODE")))
+        End Select
         Using f As New frmSet, uDialogs As New Dialogs(strTarget)
             f.Show()
             f.cmdRef.PerformClick()
@@ -163,20 +164,27 @@ Public Class frmSetTests
         Next
     End Sub
 
-    <Fact>
-    Public Sub SetUpRefusesMissingTarget()
+    <Theory>
+    <InlineData("missing target")>
+    <InlineData("no launcher")>
+    Public Sub SetUpRefusesMissingTargetOrLauncher(ByVal strCase As String)
         Dim strDir As String = Dialogs.strNewFolder()
         Dim strTarget As String = IO.Path.Combine(strDir, "game.exe")
+        Dim strLauncher As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ALSMC.exe")
         IO.File.WriteAllText(strTarget, "plain")
         Using f As New frmSet, uDialogs As New Dialogs(strTarget)
             f.Show()
             f.cmdRef.PerformClick()
             f.lstScreenSettings.SelectedIndex = 0
-            IO.File.Delete(strTarget)
-            f.cmdExec.PerformClick()
+            If strCase = "missing target" Then IO.File.Delete(strTarget) Else IO.File.Move(strLauncher, strLauncher & ".away")
+            Try
+                f.cmdExec.PerformClick()
+            Finally
+                If strCase = "no launcher" Then IO.File.Move(strLauncher & ".away", strLauncher)
+            End Try
             Assert.Equal({"Open", "エラー"}, uDialogs.Captions)
         End Using
-        Assert.Empty(IO.Directory.GetFiles(strDir))
+        Assert.Equal(If(strCase = "no launcher", {strTarget}, {}), IO.Directory.GetFiles(strDir))
     End Sub
 
     <Fact>
@@ -197,9 +205,11 @@ Public Class frmSetTests
     <InlineData("not launcher")>
     <InlineData("no original")>
     <InlineData("no ini")>
+    <InlineData("original locked")>
     Public Sub UndoRefusesBrokenSetUp(ByVal strCase As String)
         Dim strDir As String = Dialogs.strNewFolder()
         Dim strTarget As String = strSetUpLauncher(strDir)
+        Dim strOriginal As String = IO.Path.Combine(strDir, "game__!!ORG!!__.exe")
         Using f As New frmSet, uDialogs As New Dialogs(strTarget)
             f.Show()
             f.cmdRef.PerformClick()
@@ -207,12 +217,21 @@ Public Class frmSetTests
                 Case "not launcher" : IO.File.WriteAllText(strTarget, "plain")
                 Case "no original" : IO.File.Delete(Common.strGetALSMCPath(strTarget))
                 Case "no ini" : IO.File.Delete(IO.Path.Combine(strDir, "ALSMC_game.ini"))
+                Case "original locked" : Process.Start("chattr", "+i " & strOriginal).WaitForExit()
             End Select
             Dim intFiles As Integer = IO.Directory.GetFiles(strDir).Length
-            f.cmdUnset.PerformClick()
+            Try
+                f.cmdUnset.PerformClick()
+            Finally
+                If strCase = "original locked" Then Process.Start("chattr", "-i " & strOriginal).WaitForExit()
+            End Try
             Assert.Equal({"Open", "エラー"}, uDialogs.Captions)
             Assert.True(f.IsDisposed)
-            Assert.Equal(intFiles, IO.Directory.GetFiles(strDir).Length)
+            If strCase = "original locked" Then
+                Assert.True(IO.File.Exists(IO.Path.Combine(strDir, "ALSMC_game.ini")))
+            Else
+                Assert.Equal(intFiles, IO.Directory.GetFiles(strDir).Length)
+            End If
         End Using
     End Sub
 

@@ -165,7 +165,7 @@ namespace ALSMC
         /// </summary>
         public DEVMODE StringToData(string strDevmode)
         {
-            string[] asData = strDevmode.Split(';');
+            string[] asData = (strDevmode ?? "").Split(';');
             // DataToString always writes exactly 26 ';'-separated fields. Any other count, such as
             // a device or form name containing ';', is rejected.
             if (asData.Length != 26) {
@@ -222,8 +222,8 @@ namespace ALSMC
         private static String strApplicationPath;
         private static Config uCommonConfig;
         /// <summary>
-        /// Run returns this when the INI cannot be loaded or its screen mode cannot be parsed, so
-        /// callers can tell it apart from the launched program's result.
+        /// Run returns this when the INI cannot be loaded, its screen mode cannot be parsed or the
+        /// program cannot be started, so callers can tell it apart from the launched program's result.
         /// </summary>
         const int intConstError = -9999;
 
@@ -266,7 +266,7 @@ namespace ALSMC
             // CDS_UPDATEREGISTRY is not passed, so the registry keeps the pre-launch mode, and the
             // restore step below reads it back from there. The result of this call is not checked,
             // so the program starts even if the mode change fails.
-            intDisplayResult = ScreenResoulutionAPI.ChangeDisplaySettingsEx(uCommonConfig.strDeviceName, ref uDevMode, 0, ScreenResoulutionAPI.CDS_SET_PRIMARY, 0);
+            intDisplayResult = ScreenResoulutionAPI.ChangeDisplaySettingsEx(uCommonConfig.strDeviceName, ref uDevMode, 0, uCommonConfig.bSetPrimary ? ScreenResoulutionAPI.CDS_SET_PRIMARY : ScreenResoulutionAPI.CDS_DYNAMICALLY, 0);
 
             aCommand = Environment.GetCommandLineArgs();
             // Arguments containing a space are wrapped in quotes so they survive being joined back
@@ -278,7 +278,12 @@ namespace ALSMC
             // Element 0 is the launcher's own path, so the join starts at 1 and takes Length-1
             // items. With Wait true and timeout -1, Shell blocks until the program exits, and on
             // that path it returns zero rather than a process ID.
-            intReturnValue = Interaction.Shell(uCommonConfig.strExeFilePath + " " + String.Join(" ", aCommand, 1, aCommand.Length - 1), AppWinStyle.NormalFocus, true, -1);
+            try {
+                intReturnValue = Interaction.Shell(uCommonConfig.strExeFilePath + " " + String.Join(" ", aCommand, 1, aCommand.Length - 1), AppWinStyle.NormalFocus, true, -1);
+            } catch (Exception) {
+                Interaction.MsgBox("アプリケーションが起動できません.", Constants.vbExclamation, "エラー");
+                intReturnValue = intConstError;
+            }
 
             //Resumeª∂›ΩÆ∞
             if (uCommonConfig.bResumeScreenMode) {
@@ -327,13 +332,12 @@ namespace ALSMC
                         return -1;
                     }
                     // The section header must equal the upper-cased file name in brackets, such as
-                    // [ALSMC_GAME.INI], compared case-sensitively. An empty line or end of file
-                    // also stops the search, so a blank line before the header means failure.
-                    if (strBuffer == "[" + System.IO.Path.GetFileName(strPathName).ToUpper() + "]" | string.IsNullOrEmpty(strBuffer))
+                    // [ALSMC_GAME.INI], compared case-sensitively. End of file also stops the search.
+                    if (strBuffer == "[" + System.IO.Path.GetFileName(strPathName).ToUpper() + "]" | strBuffer == null)
                         break;
                 }
-                // Reaching here with null or an empty line means the header was never found.
-                if (string.IsNullOrEmpty(strBuffer)) {
+                // Reaching here with null means the header was never found.
+                if (strBuffer == null) {
                     uFileStream.Close();
                     return -1;
                 }
@@ -351,9 +355,13 @@ namespace ALSMC
                     if (string.IsNullOrEmpty(strBuffer) || LikeOperator.LikeString(strBuffer, "[[]*[]]", CompareMethod.Binary))
                         break;
                     else {
-                        // This splits on '=' together with any spaces around it, so "KEY = value"
-                        // yields ["KEY", "value"].
-                        aSplit = Regex.Split(strBuffer, " *= *");
+                        // This splits on the first '=' together with any spaces around it, so
+                        // "KEY = value" yields ["KEY", "value"].
+                        aSplit = new Regex(" *= *").Split(strBuffer, 2);
+                        if (aSplit.Length < 2) {
+                            uFileStream.Close();
+                            return -1;
+                        }
                         strName = Strings.UCase(Strings.Trim(aSplit[0]));
                         if (strName == "EXEFILE") {
                             uConfig.strExeFilePath = aSplit[1].Trim();
