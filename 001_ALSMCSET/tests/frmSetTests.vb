@@ -210,13 +210,14 @@ Public Class frmSetTests
         Dim strDir As String = Dialogs.strNewFolder()
         Dim strTarget As String = strSetUpLauncher(strDir)
         Dim strOriginal As String = IO.Path.Combine(strDir, "game__!!ORG!!__.exe")
+        Dim strIni As String = IO.Path.Combine(strDir, "ALSMC_game.ini")
         Using f As New frmSet, uDialogs As New Dialogs(strTarget)
             f.Show()
             f.cmdRef.PerformClick()
             Select Case strCase
                 Case "not launcher" : IO.File.WriteAllText(strTarget, "plain")
-                Case "no original" : IO.File.Delete(Common.strGetALSMCPath(strTarget))
-                Case "no ini" : IO.File.Delete(IO.Path.Combine(strDir, "ALSMC_game.ini"))
+                Case "no original" : IO.File.Delete(strOriginal)
+                Case "no ini" : IO.File.Delete(strIni)
                 Case "original locked" : Process.Start("chattr", "+i " & strOriginal).WaitForExit()
             End Select
             Dim intFiles As Integer = IO.Directory.GetFiles(strDir).Length
@@ -228,7 +229,7 @@ Public Class frmSetTests
             Assert.Equal({"Open", "エラー"}, uDialogs.Captions)
             Assert.True(f.IsDisposed)
             If strCase = "original locked" Then
-                Assert.True(IO.File.Exists(IO.Path.Combine(strDir, "ALSMC_game.ini")))
+                Assert.True(IO.File.Exists(strIni))
             Else
                 Assert.Equal(intFiles, IO.Directory.GetFiles(strDir).Length)
             End If
