@@ -66,7 +66,7 @@ Public Class frmSet
 
                 Try
                     ' ALSMC.exe is expected in the same folder as this tool.
-                    System.IO.File.Copy(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\ALSMC.exe", strExeFilePath, True)
+                    System.IO.File.Copy(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) + "\" + Common.strThisFileName, strExeFilePath, True)
                 Catch ex As Exception
                     System.IO.File.Move(strRenamedPath, strExeFilePath)
                     MsgBox("ディスプレイ設定実行ファイルのコピーができません.", _
@@ -78,7 +78,7 @@ Public Class frmSet
 
                 ' For a target of C:\Games\foo.exe this writes C:\Games\ALSMC_foo.ini.
                 intResult = Common.intSaveConfig(strConfigDir + "\" + _
-                                                 System.IO.Path.GetFileNameWithoutExtension("ALSMC.exe") + "_" + _
+                                                 System.IO.Path.GetFileNameWithoutExtension(Common.strThisFileName) + "_" + _
                                                  System.IO.Path.GetFileNameWithoutExtension(strExeFilePath) + _
                                                  ".ini")
                 If intResult <> 0 Then
@@ -90,7 +90,7 @@ Public Class frmSet
                 ApplyForm()
 
                 intResult = Common.intSaveConfig(strConfigDir + "\" + _
-                                                 System.IO.Path.GetFileNameWithoutExtension("ALSMC.exe") + "_" + _
+                                                 System.IO.Path.GetFileNameWithoutExtension(Common.strThisFileName) + "_" + _
                                                  System.IO.Path.GetFileNameWithoutExtension(strExeFilePath) + _
                                                  ".ini")
                 If intResult <> 0 Then
@@ -118,7 +118,7 @@ Public Class frmSet
         Dim strConfigDir As String = System.IO.Path.GetDirectoryName(strExeFilePath)
 
         'バージョンリソースをチェックして 当該アプリケーションがALSMCかを判断
-        If System.Diagnostics.FileVersionInfo.GetVersionInfo(strExeFilePath).ProductName <> "ALSMC" Then
+        If System.Diagnostics.FileVersionInfo.GetVersionInfo(strExeFilePath).ProductName <> Common.strThisProductName Then
             MsgBox("ALSMCが正しく設定されていません.アプリケーションのフォルダのファイルを確認して、手動でファイルの削除・リネームを行って下さい", MsgBoxStyle.Exclamation + MsgBoxStyle.OKOnly, "エラー")
             Me.Close()
             Exit Sub
@@ -133,7 +133,7 @@ Public Class frmSet
 
         '設定ファイルの存在チェックをする
         If System.IO.File.Exists(strConfigDir + "\" + _
-                                System.IO.Path.GetFileNameWithoutExtension("ALSMC.exe") + "_" + _
+                                System.IO.Path.GetFileNameWithoutExtension(Common.strThisFileName) + "_" + _
                                 System.IO.Path.GetFileNameWithoutExtension(strExeFilePath) + _
                                 ".ini") = False Then
             MsgBox("ALSMCが正しく設定されていません.アプリケーションのフォルダのファイルを確認して、手動でファイルの削除・リネームを行って下さい", MsgBoxStyle.Exclamation + MsgBoxStyle.OKOnly, "エラー")
@@ -163,7 +163,7 @@ Public Class frmSet
 
         Try
             System.IO.File.Delete(strConfigDir + "\" + _
-                                    System.IO.Path.GetFileNameWithoutExtension("ALSMC.exe") + "_" + _
+                                    System.IO.Path.GetFileNameWithoutExtension(Common.strThisFileName) + "_" + _
                                     System.IO.Path.GetFileNameWithoutExtension(strExeFilePath) + _
                                     ".ini")
         Catch ex As Exception
@@ -203,7 +203,7 @@ Public Class frmSet
                 strExeFilePath = .FileName
 
                 'バージョンリソースをチェックして 当該アプリケーションがALSMCかを判断
-                If System.Diagnostics.FileVersionInfo.GetVersionInfo(strExeFilePath).ProductName = "ALSMC" Then
+                If System.Diagnostics.FileVersionInfo.GetVersionInfo(strExeFilePath).ProductName = Common.strThisProductName Then
                     intMode = 1     '変更モード
 
                     ' This updates the buttons and title for change mode before the settings are
@@ -212,7 +212,7 @@ Public Class frmSet
 
                     '設定ファイル存在していれば設定読み込み
                     intResult = Common.intLoadConfig(System.IO.Path.GetDirectoryName(strExeFilePath) + "\" + _
-                                                        System.IO.Path.GetFileNameWithoutExtension("ALSMC.exe") + "_" + _
+                                                        System.IO.Path.GetFileNameWithoutExtension(Common.strThisFileName) + "_" + _
                                                         System.IO.Path.GetFileNameWithoutExtension(strExeFilePath) + _
                                                         ".ini")
                     If intResult <> 0 Then
