@@ -268,9 +268,9 @@ Public Class frmSet
         intResult = uSaR.EnumDisplaySettings(uDispDevices(cboDeviceName.SelectedIndex).DeviceName, lstScreenSettings.SelectedIndex, uDispMode)
         ' The mask replaces the fields reported by EnumDisplaySettings, so the change applies this
         ' fixed set; the restore below uses the same mask.
-        uDispMode.dmFields = &H7C0000
+        uDispMode.dmFields = ScreenResoulutionAPI.DM_BITSPERPEL Or ScreenResoulutionAPI.DM_PELSWIDTH Or ScreenResoulutionAPI.DM_PELSHEIGHT Or ScreenResoulutionAPI.DM_DISPLAYFLAGS Or ScreenResoulutionAPI.DM_DISPLAYFREQUENCY
         ' Passing no flags changes the mode without writing it to the registry, which is why the
-        ' registry mode (-2) can be read back below to undo the test.
+        ' registry mode (ENUM_REGISTRY_SETTINGS) can be read back below to undo the test.
         intResult = uSaR.ChangeDisplaySettingsEx(uDispDevices(cboDeviceName.SelectedIndex).DeviceName, uDispMode, Nothing, Nothing, Nothing)
         If intResult <> 0 Then
             ShowMessage(intResult)
@@ -286,8 +286,8 @@ Public Class frmSet
         End If
 
         '元の設定に強制的に(レジストリから)戻す
-        intResult = uSaR.EnumDisplaySettings(uDispDevices(cboDeviceName.SelectedIndex).DeviceName, -2, uDispMode)
-        uDispMode.dmFields = &H7C0000
+        intResult = uSaR.EnumDisplaySettings(uDispDevices(cboDeviceName.SelectedIndex).DeviceName, ScreenResoulutionAPI.ENUM_REGISTRY_SETTINGS, uDispMode)
+        uDispMode.dmFields = ScreenResoulutionAPI.DM_BITSPERPEL Or ScreenResoulutionAPI.DM_PELSWIDTH Or ScreenResoulutionAPI.DM_PELSHEIGHT Or ScreenResoulutionAPI.DM_DISPLAYFLAGS Or ScreenResoulutionAPI.DM_DISPLAYFREQUENCY
         intResult = uSaR.ChangeDisplaySettingsEx(uDispDevices(cboDeviceName.SelectedIndex).DeviceName, uDispMode, Nothing, Nothing, Nothing)
         ShowCurrentSettings()
 
@@ -516,10 +516,10 @@ Public Class frmSet
         Dim uDispMode As ScreenResoulutionAPI.DEVMODE = New ScreenResoulutionAPI.DEVMODE '画面設定用 
 
         '現在の画面設定を取得し表示する
-        intResult = uSaR.EnumDisplaySettings(uDispDevices(cboDeviceName.SelectedIndex).DeviceName, -1, uDispMode)
+        intResult = uSaR.EnumDisplaySettings(uDispDevices(cboDeviceName.SelectedIndex).DeviceName, ScreenResoulutionAPI.ENUM_CURRENT_SETTINGS, uDispMode)
         txtCurrentSetting.Text = uDispMode.dmPelsWidth & "×" & uDispMode.dmPelsHeight & " " & uDispMode.dmBitsPerPel & "ビット " & uDispMode.dmDisplayFrequency & "Hz"
         'レジストリの画面設定を取得し表示する
-        intResult = uSaR.EnumDisplaySettings(uDispDevices(cboDeviceName.SelectedIndex).DeviceName, -2, uDispMode)
+        intResult = uSaR.EnumDisplaySettings(uDispDevices(cboDeviceName.SelectedIndex).DeviceName, ScreenResoulutionAPI.ENUM_REGISTRY_SETTINGS, uDispMode)
         txtRegistrySetting.Text = uDispMode.dmPelsWidth & "×" & uDispMode.dmPelsHeight & " " & uDispMode.dmBitsPerPel & "ビット " & uDispMode.dmDisplayFrequency & "Hz"
     End Sub
 
@@ -528,21 +528,21 @@ Public Class frmSet
     ''' </summary>
     Private Sub ShowMessage(ByVal lngCode As Integer)
         Select Case lngCode
-            Case 0              ' The settings change was successful.
+            Case ScreenResoulutionAPI.DISP_CHANGE_SUCCESSFUL ' The settings change was successful.
                 MsgBox("設定を変更しました", MsgBoxStyle.Information + MsgBoxStyle.OKOnly, "正常終了")
-            Case 1              ' The computer must be restarted in order for the graphics mode to work.
+            Case ScreenResoulutionAPI.DISP_CHANGE_RESTART ' The computer must be restarted in order for the graphics mode to work.
                 ' A mode that needs a restart cannot be tested or used by the launcher, so it is
                 ' reported as unusable.
                 MsgBox("設定を反映するためには再起動が必要となりますので、このモードは使えません", MsgBoxStyle.Exclamation + MsgBoxStyle.OKOnly, "注意")
-            Case -1             ' The display driver failed the specified graphics mode.
+            Case ScreenResoulutionAPI.DISP_CHANGE_FAILED ' The display driver failed the specified graphics mode.
                 MsgBox("画面設定の変更に失敗しました", MsgBoxStyle.Exclamation + MsgBoxStyle.OKOnly, "エラー")
-            Case -2             ' The graphics mode is not supported.
+            Case ScreenResoulutionAPI.DISP_CHANGE_BADMODE ' The graphics mode is not supported.
                 MsgBox("不正なモードです", MsgBoxStyle.Exclamation + MsgBoxStyle.OKOnly, "エラー")
-            Case -3             ' Unable to write settings to the registry.
+            Case ScreenResoulutionAPI.DISP_CHANGE_NOTUPDATED ' Unable to write settings to the registry.
                 MsgBox("レジストリの書き込みに失敗しました", MsgBoxStyle.Exclamation + MsgBoxStyle.OKOnly, "エラー")
-            Case -4             ' An invalid set of flags was passed in.
+            Case ScreenResoulutionAPI.DISP_CHANGE_BADFLAGS ' An invalid set of flags was passed in.
                 MsgBox("不正なフラグが指定されました", MsgBoxStyle.Exclamation + MsgBoxStyle.OKOnly, "エラー")
-            Case -5             ' An invalid parameter was passed in. This can include an invalid flag or combination of flags.
+            Case ScreenResoulutionAPI.DISP_CHANGE_BADPARAM ' An invalid parameter was passed in. This can include an invalid flag or combination of flags.
                 MsgBox("不正なパラメータが指定されました", MsgBoxStyle.Exclamation + MsgBoxStyle.OKOnly, "エラー")
         End Select
     End Sub
