@@ -18,13 +18,13 @@ Partial Class frmSet
     Friend WithEvents lstScreenSettings As System.Windows.Forms.ListBox
     Friend WithEvents chkResumeScreen As System.Windows.Forms.CheckBox
     Friend WithEvents cmdScreenTest As System.Windows.Forms.Button
-    Friend WithEvents lstLabel1 As System.Windows.Forms.Label
+    Friend WithEvents lblLabel1 As System.Windows.Forms.Label
     Friend WithEvents cmdRef As System.Windows.Forms.Button
     Friend WithEvents cmdExec As System.Windows.Forms.Button
     Friend WithEvents txtCurrentSetting As System.Windows.Forms.TextBox
     Friend WithEvents txtRegistrySetting As System.Windows.Forms.TextBox
     Friend WithEvents cmdUnset As System.Windows.Forms.Button
-    Friend WithEvents lstLabel3 As System.Windows.Forms.Label
+    Friend WithEvents lblLabel3 As System.Windows.Forms.Label
     Friend WithEvents lblLabel4 As System.Windows.Forms.Label
     Friend WithEvents lblLabel5 As System.Windows.Forms.Label
     Friend WithEvents lblLabel2 As System.Windows.Forms.Label
@@ -32,12 +32,12 @@ Partial Class frmSet
     Friend WithEvents cboDeviceName As System.Windows.Forms.ComboBox
     Friend WithEvents cmdExit As System.Windows.Forms.Button
     <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
-        Me.lstLabel1 = New System.Windows.Forms.Label
+        Me.lblLabel1 = New System.Windows.Forms.Label
         Me.txtApplicationPath = New System.Windows.Forms.TextBox
         Me.cmdRef = New System.Windows.Forms.Button
         Me.lstScreenSettings = New System.Windows.Forms.ListBox
         Me.chkResumeScreen = New System.Windows.Forms.CheckBox
-        Me.lstLabel3 = New System.Windows.Forms.Label
+        Me.lblLabel3 = New System.Windows.Forms.Label
         Me.cmdExec = New System.Windows.Forms.Button
         Me.cmdExit = New System.Windows.Forms.Button
         Me.cmdScreenTest = New System.Windows.Forms.Button
@@ -51,13 +51,13 @@ Partial Class frmSet
         Me.objOpenFileDialog = New System.Windows.Forms.OpenFileDialog
         Me.SuspendLayout()
         '
-        'lstLabel1
+        'lblLabel1
         '
-        Me.lstLabel1.Location = New System.Drawing.Point(8, 16)
-        Me.lstLabel1.Name = "lstLabel1"
-        Me.lstLabel1.Size = New System.Drawing.Size(120, 16)
-        Me.lstLabel1.TabIndex = 9
-        Me.lstLabel1.Text = "アプリケーションファイル："
+        Me.lblLabel1.Location = New System.Drawing.Point(8, 16)
+        Me.lblLabel1.Name = "lblLabel1"
+        Me.lblLabel1.Size = New System.Drawing.Size(120, 16)
+        Me.lblLabel1.TabIndex = 9
+        Me.lblLabel1.Text = "アプリケーションファイル："
         '
         'txtApplicationPath
         '
@@ -94,13 +94,13 @@ Partial Class frmSet
         Me.chkResumeScreen.TabIndex = 13
         Me.chkResumeScreen.Text = "アプリケーション終了時に元の画面設定に戻す"
         '
-        'lstLabel3
+        'lblLabel3
         '
-        Me.lstLabel3.Location = New System.Drawing.Point(8, 80)
-        Me.lstLabel3.Name = "lstLabel3"
-        Me.lstLabel3.Size = New System.Drawing.Size(120, 16)
-        Me.lstLabel3.TabIndex = 10
-        Me.lstLabel3.Text = "実行時画面設定："
+        Me.lblLabel3.Location = New System.Drawing.Point(8, 80)
+        Me.lblLabel3.Name = "lblLabel3"
+        Me.lblLabel3.Size = New System.Drawing.Size(120, 16)
+        Me.lblLabel3.TabIndex = 10
+        Me.lblLabel3.Text = "実行時画面設定："
         '
         'cmdExec
         '
@@ -205,8 +205,8 @@ Partial Class frmSet
         Me.Controls.Add(Me.chkResumeScreen)
         Me.Controls.Add(Me.lstScreenSettings)
         Me.Controls.Add(Me.cmdRef)
-        Me.Controls.Add(Me.lstLabel1)
-        Me.Controls.Add(Me.lstLabel3)
+        Me.Controls.Add(Me.lblLabel1)
+        Me.Controls.Add(Me.lblLabel3)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
         Me.Name = "frmSet"
         Me.Text = "ALSMCの設定"
