@@ -63,7 +63,7 @@ namespace ALSMC
         public static extern int ChangeDisplaySettings(ref DEVMODE lpDevMode, int dwflags);
 
         [DllImport("User32.dll", EntryPoint = "ChangeDisplaySettingsExA", CharSet = CharSet.Ansi, ExactSpelling = true, SetLastError = true)]
-        public static extern int ChangeDisplaySettingsEx([MarshalAs(UnmanagedType.LPStr)] string lpszDeviceName, ref DEVMODE lpDevMode, short hWnd, int dwflags, Int32 IParam);
+        public static extern int ChangeDisplaySettingsEx([MarshalAs(UnmanagedType.LPStr)] string lpszDeviceName, ref DEVMODE lpDevMode, short hWnd, int dwflags, Int32 lParam);
 
         [DllImport("user32.dll", EntryPoint = "EnumDisplayDevicesA", CharSet = CharSet.Ansi, ExactSpelling = true, SetLastError = true)]
         public static extern int EnumDisplayDevices(Int32 Unused, Int32 iDevNum, ref DISPLAY_DEVICE lpDisplayDevice, Int32 dwFlags);
@@ -309,7 +309,7 @@ namespace ALSMC
             Config uConfig = new Config();
             System.IO.StreamReader uFileStream;
             string strBuffer;
-            string[] aSplit = new string[4];
+            string[] aSplit;
             string strName;
 
             try {
@@ -333,7 +333,7 @@ namespace ALSMC
                     }
                     // The section header must equal the upper-cased file name in brackets, such as
                     // [ALSMC_GAME.INI], compared case-sensitively. End of file also stops the search.
-                    if (strBuffer == "[" + System.IO.Path.GetFileName(strPathName).ToUpper() + "]" | strBuffer == null)
+                    if (strBuffer == "[" + System.IO.Path.GetFileName(strPathName).ToUpper() + "]" || strBuffer == null)
                         break;
                 }
                 // Reaching here with null means the header was never found.
